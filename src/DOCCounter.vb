@@ -16,7 +16,13 @@ Public Class DOCCounter
         End If
 
         wa = New Word.ApplicationClass
-        Me.wd = Me.wa.Documents.Open(fileName, False)
+        Try
+            Me.wd = Me.wa.Documents.Open(fileName, False)
+        Catch
+            Me.wa.Quit()
+            System.Runtime.InteropServices.Marshal.ReleaseComObject(Me.wa)
+            Throw
+        End Try
         Me.wdSaved = Me.wd.Saved
 
     End Sub
@@ -110,9 +116,9 @@ Public Class DOCCounter
     End Sub
 
     Protected Sub ExtractFrom(ByVal shape As Word.Shape)
-        ' Drawing canvases hold shapes like groups and are walked the same way.
+        ' Drawing canvases hold shapes like groups and are walked the same way, through CanvasItems.
         If shape.Type = Office.MsoShapeType.msoGroup Or shape.Type = Office.MsoShapeType.msoCanvas Then
-            For Each wGItem As Word.Shape In shape.GroupItems
+            For Each wGItem As Word.Shape In If(shape.Type = Office.MsoShapeType.msoCanvas, shape.CanvasItems, shape.GroupItems)
                 Me.ExtractFrom(wGItem)
             Next
 

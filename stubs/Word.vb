@@ -75,6 +75,7 @@ Namespace Global.Microsoft.Office.Interop.Word
     Public Class Shape
         Inherits Core.Shape
         Public Property OLEFormat As OLEFormat
+        Public Property CanvasItems As New List(Of Shape)
     End Class
 
     Public Class InlineShape

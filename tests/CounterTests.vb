@@ -95,7 +95,7 @@ Public Class CounterTests
         Dim doc As New Word.Document
         doc.Range.Text = "本文 です" & vbCr
         doc.Shapes.Add(NewShape(Of Word.Shape)(msoGroup, Nothing,
-            NewShape(Of Word.Shape)(msoCanvas, Nothing, NewShape(Of Word.Shape)(msoTextBox, "キャンバス")),
+            New Word.Shape With {.Type = msoCanvas, .CanvasItems = New List(Of Word.Shape) From {NewShape(Of Word.Shape)(msoTextBox, "キャンバス")}},
             NewShape(Of Word.Shape)(msoTextEffect, "ワードアート")))
         doc.Shapes.Add(NewShape(Of Word.Shape)(msoPicture, Nothing))
         doc.Shapes.Add(New Word.Shape With {.Type = msoOLEObject, .OLEFormat = New Word.OLEFormat With {.ClassType = "Word.Document.12", .Object = embedded}})
