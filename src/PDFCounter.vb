@@ -26,7 +26,7 @@ Public Class PDFCounter
 
             p.WaitForExit()
 
-        Catch OopsEx As OperationCanceledException
+        Catch cancelEx As OperationCanceledException
             Throw
 
         Finally
