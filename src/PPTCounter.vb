@@ -64,8 +64,6 @@ Public Class PPTCounter
 
         End Try
 
-
-        Return
     End Sub
 
     Protected Sub ExtractFrom(ByVal shape As PowerPoint.Shape)
