@@ -148,7 +148,7 @@ Public Class XLSCounter
             addString(sheetName)
             Dim text() As String = File.ReadAllLines(sheetFiles(sheetName))
             Dim buf As String = Nothing
-            Dim colCount As Integer = 0
+            Dim lineCount As Integer = 0
 
             ''全文と行数の多い少ないは相関しない。
             ''プログレスバーは大まかな目安であるが、
@@ -172,8 +172,8 @@ Public Class XLSCounter
                         buf = Nothing
                     End If
                 Next
-                colCount += 1
-                worker.ReportProgress(CInt((colCount / text.Length / sheetFiles.Count + sheetCount / sheetFiles.Count) * 100))
+                lineCount += 1
+                worker.ReportProgress(CInt((lineCount / text.Length / sheetFiles.Count + sheetCount / sheetFiles.Count) * 100))
             Next
             sheetCount += 1
         Next
